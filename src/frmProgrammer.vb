@@ -172,7 +172,7 @@ Public Class frmProgrammer
 
         ' The two bit-mode writes are 500 ms apart. The wait calls DoEvents so the window and the
         ' progress timer keep running.
-        FT_SetBitMode(FT_Handle, &H60, &H20)
+        FT_Status = FT_SetBitMode(FT_Handle, &H60, &H20)
         If FT_Status <> FT_OK Then
             Return False
         End If
@@ -182,7 +182,7 @@ Public Class frmProgrammer
         End While
 
 
-        FT_SetBitMode(FT_Handle, &H66, &H20)
+        FT_Status = FT_SetBitMode(FT_Handle, &H66, &H20)
         If FT_Status <> FT_OK Then
             Return False
         End If
