@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-
 ''' <summary>
 ''' Each test goes through frmProgrammer as the program joins it, with the driver's calls going
 ''' to the stand-in from stubs/. The tests of one class run one at a time, as they share the
