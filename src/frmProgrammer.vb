@@ -131,36 +131,43 @@ Public Class frmProgrammer
 
         FT_Status = FT_ResetDevice(FT_Handle)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_Purge(FT_Handle, 3)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_SetBaudRate(FT_Handle, 115200)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_SetDataCharacteristics(FT_Handle, FT_BITS_8, FT_STOP_BITS_1, FT_PARITY_NONE)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_SetFlowControl(FT_Handle, &H100, 0, 0)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_SetRts(FT_Handle)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 
         FT_Status = FT_SetDtr(FT_Handle)
         If FT_Status <> FT_OK Then
+            FT_Close(FT_Handle)
             Return -2
         End If
 

@@ -3,14 +3,16 @@
  * src/FTD2XX.vb declares, with C types that match those declarations.
  * Environment, read at each call: FTDI_STUB_UNPLUGGED (no device found), FTDI_STUB_HELD (another
  * program holds the device: FT_OpenEx fails), FTDI_STUB_SILENT (the board answers nothing),
- * FTDI_STUB_FLASH (the file to which the end frame writes the board's new flash).
+ * FTDI_STUB_FLASH (the file to which the end frame writes the board's new flash), FTDI_STUB_FAIL_
+ * and a call's name, such as FTDI_STUB_FAIL_FT_SetBitMode (the driver rejects that call on an open
+ * device).
  * Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 
-enum { FT_OK, FT_INVALID_HANDLE, FT_DEVICE_NOT_FOUND, FT_DEVICE_NOT_OPENED, FT_INVALID_PARAMETER = 6 };
+enum { FT_OK, FT_INVALID_HANDLE, FT_DEVICE_NOT_FOUND, FT_DEVICE_NOT_OPENED, FT_IO_ERROR, FT_INVALID_PARAMETER = 6 };
 
 static const char *serial = "A5000001", *description = "USB <-> Serial";
 static int opened, in_reset, bootloader;
@@ -19,7 +21,12 @@ static unsigned rx_len, in_len, flash_len, expected_len;
 
 static int env(const char *name) { return getenv(name) && *getenv(name); }
 static int valid(void *h) { return h == (void *)&opened && opened; }
-#define CHECK(h) if (!valid(h)) return FT_INVALID_HANDLE
+static int fails(const char *call) {
+    char name[64];
+    snprintf(name, sizeof name, "FTDI_STUB_FAIL_%s", call);
+    return env(name);
+}
+#define CHECK(h) if (!valid(h)) return FT_INVALID_HANDLE; if (fails(__func__)) return FT_IO_ERROR
 
 static unsigned sum(const unsigned char *b, unsigned n) {
     unsigned s = 0;

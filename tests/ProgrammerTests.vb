@@ -100,6 +100,8 @@ Public Class ProgrammerTests
     <InlineData(64532, "", "Zbyt długi plik !!!")>
     <InlineData(100, "FTDI_STUB_UNPLUGGED", "Nie wykryto urządzenia podłączonego przez USB !")>
     <InlineData(100, "FTDI_STUB_HELD", "Inna aplikacja komunikuje się z urządzeniem !")>
+    <InlineData(100, "FTDI_STUB_FAIL_FT_ResetDevice", "Błąd komunikacji #1 !")>
+    <InlineData(100, "FTDI_STUB_FAIL_FT_SetBitMode", "Błąd komunikacji !")>
     <InlineData(100, "FTDI_STUB_SILENT", "Błąd inicjalizacji #1 !")>
     Public Sub ProgrammingStopsWithTheFailedStepsMessage(ByVal size As Integer, ByVal fault As String, ByVal message As String)
         ' size -1: no file chosen; 0: a chosen file that is missing.
@@ -113,5 +115,7 @@ Public Class ProgrammerTests
         Finally
             If fault <> "" Then Environment.SetEnvironmentVariable(fault, Nothing)
         End Try
+        ' The device was left closed, so closing it again is refused.
+        Assert.NotEqual(FT_OK, FT_Close(FT_Handle))
     End Sub
 End Class
