@@ -52,7 +52,7 @@ Public Class frmProgrammer
         End If
 
         ' -1 means no device, -3 that opening failed, -2 any other driver error.
-        Select Case FdtiInit()
+        Select Case FtdiInit()
             Case -1
                 MsgBox("Nie wykryto urządzenia podłączonego przez USB !", MsgBoxStyle.Critical, Me.Text)
                 Exit Sub
@@ -63,7 +63,7 @@ Public Class frmProgrammer
                 MsgBox("Inna aplikacja komunikuje się z urządzeniem !", MsgBoxStyle.Critical, Me.Text)
                 Exit Sub
         End Select
-        ' From here FdtiInit has opened FT_Handle, so every exit closes it and hides the progress
+        ' From here FtdiInit has opened FT_Handle, so every exit closes it and hides the progress
         ' bar.
         ShowProgress()
         If Not SetReset() Then
@@ -96,7 +96,7 @@ Public Class frmProgrammer
         MsgBox("Operacja zakończyła się sukcesem !", MsgBoxStyle.Information, Me.Text)
 
     End Sub
-    Private Function FdtiInit() As Integer
+    Private Function FtdiInit() As Integer
         Dim DevCount, DevNr As Integer
         Dim DevInfo As String
         Dim StatusFTDI As String = vbNullChar
