@@ -5,7 +5,7 @@ Imports System.IO
 ''' </summary>
 Public Class frmProgrammer
     Dim Firmware As Byte()
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmProgrammer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Paths over 50 characters are shown as the first 3, then "... ", then the last 45, 52
         ' characters in all.
         If My.Settings.Firmware.Length > 50 Then
